@@ -315,7 +315,7 @@ namespace SymphonyReceiptPrinterEpson
 			var loopTo = pipeServer.GetUpperBound(0);
 			for (i = 0; i <= loopTo; i++)
 			{
-				pipeServer[i] = new NamedPipeServerStream("HZReceipt", PipeDirection.In, 10, PipeTransmissionMode.Message, PipeOptions.Asynchronous);
+				pipeServer[i] = new NamedPipeServerStream("HZReceipt", PipeDirection.In, 10, PipeTransmissionMode.Byte, PipeOptions.Asynchronous);
 				myPipeResult[i] = pipeServer[i].BeginWaitForConnection(pipeAsyncCallBack, pipeOpen[i]);
 				pipeOpen[i] = true;
 			}

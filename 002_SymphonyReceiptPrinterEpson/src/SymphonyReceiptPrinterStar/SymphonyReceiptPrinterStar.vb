@@ -306,7 +306,7 @@ Module SymphonyReceiptPrinterStar
         ' Initialize pipe servers
         Console.WriteLine("Opening Pipes")
         For I As Integer = 0 To pipeServer.GetUpperBound(0)
-            pipeServer(I) = New NamedPipeServerStream("HZReceipt", PipeDirection.In, 10, PipeTransmissionMode.Message, PipeOptions.Asynchronous)
+            pipeServer(I) = New NamedPipeServerStream("HZReceipt", PipeDirection.In, 10, PipeTransmissionMode.Byte, PipeOptions.Asynchronous)
             myPipeResult(I) = pipeServer(I).BeginWaitForConnection(pipeAsyncCallBack, pipeOpen(I))
             pipeOpen(I) = True
         Next
