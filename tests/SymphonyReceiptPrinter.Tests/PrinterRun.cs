@@ -78,10 +78,28 @@ namespace SymphonyReceiptPrinter.Tests
             return Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(path));
         }
 
-        // Presses a key in the window of that title: xdotool waits for the window to show.
-        internal static void Press(string title, string key)
+        // Runs xdotool on this display, waiting at most 20 seconds; true when it found its window.
+        internal static bool Xdotool(string arguments)
         {
-            Process.Start("xdotool", "search --sync --name \"" + title + "\" windowactivate --sync key " + key).WaitForExit(20000);
+            ProcessStartInfo info = new ProcessStartInfo("timeout", "20 xdotool " + arguments);
+            info.UseShellExecute = false;
+            info.RedirectStandardOutput = true;
+            Process xdotool = Process.Start(info);
+            xdotool.StandardOutput.ReadToEnd();
+            xdotool.WaitForExit();
+            return xdotool.ExitCode == 0;
+        }
+
+        // Clicks the button of that name in the message box that shows.
+        internal static bool Click(string button)
+        {
+            return Xdotool("search --sync --onlyvisible --name \"^" + button + "$\" mousemove --window %1 5 5 click 1");
+        }
+
+        // True when a balloon or box whose text holds these words shows.
+        internal static bool Shows(string text)
+        {
+            return Xdotool("search --sync --onlyvisible --name \"" + text + "\"");
         }
 
         public void Dispose()

@@ -1275,7 +1275,7 @@ namespace SymphonyReceiptPrinterEpson
 					if (myHoldPatronBarcodeMask > 14) myHoldPatronBarcodeMask = 14;
 					receipt = Regex.Replace(receipt, "^(.*User ID ).*(\\d{" + myHoldPatronBarcodeMask.ToString() + "}[^0-9]*)$", "$1" + new string('*',14 - myHoldPatronBarcodeMask) + "$2", RegexOptions.Multiline);
 				}
-				if (myHoldPhoneLarger) receipt = Regex.Replace(receipt, "^Phone number: (.*)", "", RegexOptions.Multiline);
+				if (myHoldPhoneLarger) receipt = Regex.Replace(receipt, "^Phone number: (.*)", "\u001D!\u0011$1\u001D!\0", RegexOptions.Multiline);
 				if (!myHoldCircDate) receipt = Regex.Replace(receipt, "^\u001Ba\u0001\\d\\d/\\d\\d/\\d\\d  \\d\\d:\\d\\d[AP]M.*\\n", "", RegexOptions.Multiline);
 				if (myHoldCommentEnhance)
 				{
