@@ -915,7 +915,7 @@ Module SymphonyReceiptPrinterStar
     End Sub
 
     Private Sub ProcessReceipt(ByRef receipt As String)
-        Static RX As New Regex("^\w*")
+        Static RX As New Regex("(^\w*)")
 
         ' Filter Receipt Type:
         Dim newSlip As String = epsonInitialize
@@ -1271,7 +1271,7 @@ Module SymphonyReceiptPrinterStar
                     If r2.Length < 4 Then
                         lastFourString = ""
                     Else
-                        lastFourString = r2.Groups(0).ToString.Trim.Substring(r2.Length - 4)
+                        lastFourString = r2.Groups(0).ToString.Trim.Substring(r2.Groups(0).ToString.Trim.Length - 4)
                     End If
                 End If
 
@@ -1504,7 +1504,7 @@ Module SymphonyReceiptPrinterStar
         e = X1.Matches(receipt)
         TitleCount = e.Count
 
-        If TitleCount > 0 Then
+        If TitleCount > 0 And myRenewalSlips <> 0 Then
             Answer = MsgBox("Do you want to print a Renewal Receipt?", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2 + MsgBoxStyle.SystemModal, "Symphony Receipt Printer")
             If Answer = vbNo Then
                 receipt = ""
@@ -1658,9 +1658,6 @@ Module SymphonyReceiptPrinterStar
 
         ' Strip lines beginning with 10 spaces -- Leave Reserve slip code above
         receipt = Regex.Replace(receipt, "^(?:" + ESC + GS + "a" + Chr(0) + ")? {10,}([^ ].*)\n", "", RegexOptions.Multiline)
-
-        ' Strip off silly double letters _x
-        receipt = Regex.Replace(receipt, "", "$1", RegexOptions.Multiline)
 
         ' Strip off trailing or leading white space
         receipt = Regex.Replace(receipt, "^(" + ESC + GS + "a" + Chr(0) + "|" + ESC + GS + "a" + Chr(1) + "|" + ESC + GS + "a" + Chr(2) + ")? *(.*?) *$", "$1$2", RegexOptions.Multiline)
