@@ -13,7 +13,7 @@ Public Class frmSettings
         Dim agencyFile As String = "agencies.xml"
         If args.Length > 0 Then agencyFile = args(0)
         If Not agencies.loadFile(agencyFile) Then
-            MsgBox("Could not load agencies from " & agencyFile, MsgBoxStyle.Exclamation, "Symphony Receipt Printer - Agency Settings")
+            MsgBox("Could not load agencies from " & agencyFile, MsgBoxStyle.Exclamation, "Symphony Receipt Printer")
         End If
         Application.Run(agencies)
     End Sub
