@@ -26,10 +26,9 @@ namespace SymphonyReceiptPrinter.Tests
             if (agencies != null) Write("agencies.xml", "<Agencies>" + agencies + "</Agencies>");
         }
 
-        internal string Write(string name, string text)
+        internal void Write(string name, string text)
         {
             File.WriteAllText(Path.Combine(Folder, name), text);
-            return Path.Combine(Folder, name);
         }
 
         // Starts the program and waits for the line that tells it is ready.
