@@ -98,36 +98,46 @@ Public Class AgencyEditorTests
         Assert.True(form.IsDisposed)
     End Sub
 
-    ' Runs xdotool from outside the test, waiting at most 20 seconds; True when it found its window.
-    Private Shared Function Xdotool(arguments As String) As Boolean
-        Dim run As Process = Process.Start("timeout", "20 bash -c ""xdotool " & arguments & " > /dev/null""")
-        run.WaitForExit()
-        Return run.ExitCode = 0
-    End Function
-
     <Fact>
     Public Sub TheStartOpensTheFileNamedOnTheCommandLineAndReportsOneThatFails()
         form.Dispose()
         Dim utility As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "bin", "SettingsUtility.exe"))
         Dim file As String = Agencies("<Agency><Name>Central Library</Name></Agency>")
         Using run As Process = Process.Start("mono", utility & " " & file)
-            Assert.True(Xdotool("search --sync --onlyvisible --name 'Agency Settings - " & file & "'"))
+            Assert.True(PrinterRun.Xdotool("search --sync --onlyvisible --name 'Agency Settings - " & file & "'"))
             run.Kill()
         End Using
         Using run As Process = Process.Start("mono", utility & " " & Path.Combine(folder, "missing.xml"))
-            Assert.True(Xdotool("search --sync --onlyvisible --name '^Symphony Receipt Printer$' search --sync --onlyvisible --name '^OK$' mousemove --window %1 5 5 click 1"))
-            Assert.True(Xdotool("search --sync --onlyvisible --name '^Symphony Receipt Printer - Agency Settings$'"))
+            Assert.True(PrinterRun.Xdotool("search --sync --onlyvisible --name '^Symphony Receipt Printer$' search --sync --onlyvisible --name '^OK$' mousemove --window %1 5 5 click 1"))
+            Assert.True(PrinterRun.Xdotool("search --sync --onlyvisible --name '^Symphony Receipt Printer - Agency Settings$'"))
             run.Kill()
         End Using
     End Sub
 
-    ' Answers the Save As dialog that the click opens with this file name, by xdotool from outside.
-    Private Shared Function SaveAs(click As Button, file As String, Optional answer As String = "") As Boolean
-        Dim xdotool As Process = Process.Start("timeout", "20 bash -c ""(xdotool search --sync --onlyvisible --name '^Save As$' && sleep 0.5 && xdotool type " & file & " && xdotool key Return" & answer & ") > /dev/null""")
+    ' Answers the Save As dialog that the click opens with this file name, then the box of this title
+    ' with OK, by xdotool from outside. When xdotool gives up, the dialogs it left open are closed, so
+    ' that the click returns and the test fails on its assert instead of waiting for ever.
+    Private Function SaveAs(click As Button, file As String, Optional box As String = Nothing) As Boolean
+        Dim returned As New Threading.ManualResetEventSlim()
+        Dim answered As Task(Of Boolean) = Task.Run(
+            Function()
+                Dim done As Boolean = PrinterRun.Xdotool("search --sync --onlyvisible --name '^Save As$' sleep 0.5") AndAlso PrinterRun.Xdotool("type " & file) AndAlso PrinterRun.Xdotool("key Return") AndAlso
+                    (box Is Nothing OrElse PrinterRun.Xdotool("search --sync --onlyvisible --name '^" & box & "$' search --sync --onlyvisible --name '^OK$' mousemove --window %1 5 5 click 1"))
+                While Not done AndAlso Not returned.Wait(500)
+                    form.BeginInvoke(New MethodInvoker(AddressOf CloseDialogs))
+                End While
+                Return done
+            End Function)
         click.PerformClick()
-        xdotool.WaitForExit()
-        Return xdotool.ExitCode = 0
+        returned.Set()
+        Return answered.Result
     End Function
+
+    Private Shared Sub CloseDialogs()
+        For Each dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(open) open.Modal).ToArray()
+            dialog.Close()
+        Next
+    End Sub
 
     <Fact>
     Public Sub SaveAsSavesThereAndTheTitleNamesTheNewFile()
@@ -142,7 +152,7 @@ Public Class AgencyEditorTests
 
     <Fact>
     Public Sub SaveWithNoFileOpenAsksWhereAndAFailedSaveIsReported()
-        Assert.True(SaveAs(form.btnSave, "/proc/agencies.xml", " && xdotool search --sync --onlyvisible --name '^Save Failure$' && xdotool search --sync --onlyvisible --name '^OK$' mousemove --window %1 5 5 click 1"))
+        Assert.True(SaveAs(form.btnSave, "/proc/agencies.xml", "Save Failure"))
         Assert.Equal("", form.agencyFile)
         Assert.Equal("Symphony Receipt Printer - Agency Settings", form.Text)
     End Sub

@@ -78,15 +78,26 @@ namespace SymphonyReceiptPrinter.Tests
         }
 
         // Runs xdotool on this display, waiting at most 20 seconds; true when it found its window.
+        // xdotool exits on an X error when a window closes while it searches the window tree: then
+        // it searches again, from its first search on, so that a click before that is not repeated.
         internal static bool Xdotool(string arguments)
         {
-            ProcessStartInfo info = new ProcessStartInfo("timeout", "20 xdotool " + arguments);
-            info.UseShellExecute = false;
-            info.RedirectStandardOutput = true;
-            Process xdotool = Process.Start(info);
-            xdotool.StandardOutput.ReadToEnd();
-            xdotool.WaitForExit();
-            return xdotool.ExitCode == 0;
+            Stopwatch time = Stopwatch.StartNew();
+            for (int left = 20; left > 0; left = 20 - (int)time.Elapsed.TotalSeconds)
+            {
+                ProcessStartInfo info = new ProcessStartInfo("timeout", left + " xdotool " + arguments);
+                info.UseShellExecute = false;
+                info.RedirectStandardOutput = true;
+                info.RedirectStandardError = true;
+                Process xdotool = Process.Start(info);
+                xdotool.StandardOutput.ReadToEnd();
+                string error = xdotool.StandardError.ReadToEnd();
+                xdotool.WaitForExit();
+                if (xdotool.ExitCode == 0) return true;
+                if (!error.Contains("X Error")) return false;
+                arguments = arguments.Substring(Math.Max(0, arguments.IndexOf("search ")));
+            }
+            return false;
         }
 
         // Clicks the button of that name in the message box that shows.

@@ -73,14 +73,26 @@ Friend NotInheritable Class PrinterRun
     End Function
 
     ' Runs xdotool on this display, waiting at most 20 seconds; True when it found its window.
+    ' xdotool exits on an X error when a window closes while it searches the window tree: then it
+    ' searches again, from its first search on, so that a click before that is not repeated.
     Friend Shared Function Xdotool(arguments As String) As Boolean
-        Dim info As New ProcessStartInfo("timeout", "20 xdotool " & arguments)
-        info.UseShellExecute = False
-        info.RedirectStandardOutput = True
-        Dim run As Process = Process.Start(info)
-        run.StandardOutput.ReadToEnd()
-        run.WaitForExit()
-        Return run.ExitCode = 0
+        Dim time As Stopwatch = Stopwatch.StartNew()
+        Dim left As Integer = 20
+        While left > 0
+            Dim info As New ProcessStartInfo("timeout", left & " xdotool " & arguments)
+            info.UseShellExecute = False
+            info.RedirectStandardOutput = True
+            info.RedirectStandardError = True
+            Dim run As Process = Process.Start(info)
+            run.StandardOutput.ReadToEnd()
+            Dim [error] As String = run.StandardError.ReadToEnd()
+            run.WaitForExit()
+            If run.ExitCode = 0 Then Return True
+            If Not [error].Contains("X Error") Then Return False
+            arguments = arguments.Substring(Math.Max(0, arguments.IndexOf("search ")))
+            left = 20 - CInt(Math.Floor(time.Elapsed.TotalSeconds))
+        End While
+        Return False
     End Function
 
     ' Clicks the button of that name in the message box that shows.
