@@ -10,16 +10,19 @@ Public Class frmAgencies
 
     Public Function loadFile(ByRef filename As String) As Boolean
         Try
-            agencyDocument.Load(filename)
-            Dim agencyList As XmlNodeList = agencyDocument.SelectNodes("Agencies/Agency")
+            Dim document As New XmlDocument
+            document.Load(filename)
+            Dim agencyList As XmlNodeList = document.SelectNodes("Agencies/Agency")
             lstAgencies.Items.Clear()
             For Each agency As XmlNode In agencyList
                 Dim agencyName As XmlNode = agency.SelectSingleNode("Name")
                 If agencyName Is Nothing Then Continue For
                 lstAgencies.Items.Add(agencyName.InnerText)
             Next
-            ' False when no Agency has a Name; agencyFile and the title are left as they were.
+            ' False when no Agency has a Name; the open document, agencyFile and the title are left
+            ' as they were.
             If lstAgencies.Items.Count = 0 Then Return False
+            agencyDocument = document
             ' Setting the index raises SelectedIndexChanged, which fills in the details for the
             ' first agency.
             lstAgencies.SelectedIndex = 0
@@ -115,6 +118,8 @@ Public Class frmAgencies
             rdoMiniSlip.Enabled = True
             rdoNoSlip.Enabled = True
             rdoFullSlip.Enabled = True
+            rdoFullSlipNoName.Enabled = True
+            rdoFullSlipLargeName.Enabled = True
         Else
             lblAgencyName.Text = ""
             lblAgencyRoute.Text = ""
@@ -123,16 +128,20 @@ Public Class frmAgencies
             rdoMiniSlip.Checked = False
             rdoNoSlip.Checked = False
             rdoFullSlip.Checked = False
+            rdoFullSlipNoName.Checked = False
+            rdoFullSlipLargeName.Checked = False
             rdoMiniSlip.Enabled = False
             rdoNoSlip.Enabled = False
             rdoFullSlip.Enabled = False
+            rdoFullSlipNoName.Enabled = False
+            rdoFullSlipLargeName.Enabled = False
         End If
     End Sub
 
     Private Sub rdoSlipType_CheckedChanged(sender As Object, e As EventArgs) Handles rdoFullSlip.CheckedChanged, rdoFullSlipLargeName.CheckedChanged, rdoFullSlipNoName.CheckedChanged, rdoMiniSlip.CheckedChanged, rdoNoSlip.CheckedChanged
         ' Switching buttons raises this for the one being cleared too; only the newly checked one
         ' writes, so each change gives one SlipType write.
-        If lstAgencies.SelectedItem.ToString.Length <= 0 Or sender.Checked = False Then Return
+        If lstAgencies.SelectedItem Is Nothing OrElse lstAgencies.SelectedItem.ToString.Length <= 0 OrElse sender.Checked = False Then Return
         Dim agency As XmlNode = agencyDocument.SelectSingleNode("Agencies/Agency[Name=""" & lstAgencies.SelectedItem & """]")
         If agency IsNot Nothing Then
             'we find it and set the value

@@ -34,6 +34,8 @@ Public Class AgencyEditorTests
     <Fact>
     Public Sub OpensAFileListingEveryNamedAgency()
         Dim file As String = Agencies("<Agency><Name>Central Library</Name><Route>RED</Route><Branch>CEN</Branch><To>Central Circulation</To><SlipType>1</SlipType></Agency>", "<Agency><Route>NONE</Route></Agency>", "<Agency><Name>Bookmobile</Name></Agency>")
+        ' A slip type chosen while no agency is listed is written nowhere.
+        form.rdoNoSlip.Checked = True
         Assert.True(form.loadFile(file))
         Assert.Equal({"Central Library", "Bookmobile"}, form.lstAgencies.Items.Cast(Of String)())
         Assert.Equal(0, form.lstAgencies.SelectedIndex)
@@ -44,12 +46,15 @@ Public Class AgencyEditorTests
 
     <Fact>
     Public Sub AFileWithoutNamedAgenciesOrUnreadableLeavesTheOpenFile()
-        Dim file As String = Agencies("<Agency><Name>Central Library</Name></Agency>")
+        Dim file As String = Agencies("<Agency><Name>Central Library</Name><SlipType>1</SlipType></Agency>")
         Assert.True(form.loadFile(file))
         Assert.False(form.loadFile(Agencies("<Agency><Route>RED</Route></Agency>")))
         Assert.False(form.loadFile(Path.Combine(folder, "missing.xml")))
+        Assert.False(form.loadFile(Agencies("<Agency><Name>Bookmobile</Name>")))
         Assert.Equal(file, form.agencyFile)
         Assert.Equal("Symphony Receipt Printer - Agency Settings - " & file, form.Text)
+        form.btnSave.PerformClick()
+        Assert.Equal("1", SlipType(file, "Central Library"))
     End Sub
 
     <Fact>
