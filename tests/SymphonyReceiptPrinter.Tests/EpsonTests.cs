@@ -2,6 +2,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Text.RegularExpressions;
+using System.Threading.Tasks;
 using Xunit;
 
 namespace SymphonyReceiptPrinter.Tests
@@ -38,6 +39,13 @@ namespace SymphonyReceiptPrinter.Tests
                 Assert.True(run.Start("SymphonyReceiptPrinter.exe", "settings.xml"), run.Output.ToString());
                 run.Send("checkout\r\nUser ID: 21234000123456\r\nTitle: Moby Dick\r\nDate due: 12/30/2026,23:59\r\n");
                 Assert.Equal(Initialize + "checkout\r\nUser ID: 21234000123456\r\nTitle: Moby Dick\r\nDate due: 12/30/2026,23:59\r\n\r\n", run.Job(1));
+                run.Send("checkin\r\nUser ID: 21234000123456\r\nTitle: Moby Dick\r\n");
+                Assert.Equal(Initialize + "checkin\r\nUser ID: 21234000123456\r\nTitle: Moby Dick", run.Job(2));
+                // Receipts that come at once, over both pipe instances, are each printed.
+                for (int round = 0; round < 5; round++)
+                    Parallel.For(0, 10, n => run.Send("checkout\r\nUser ID: 21234000123456\r\nTitle: Moby Dick\r\n"));
+                Assert.NotNull(run.Job(52));
+                Assert.False(run.Program.HasExited);
             }
         }
 

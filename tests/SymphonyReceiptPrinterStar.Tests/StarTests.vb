@@ -40,6 +40,8 @@ Public Class StarTests
             Assert.True(run.Start("settings.xml"), run.Output.ToString())
             run.Send("checkout" & vbCrLf & "User ID: 21234000123456" & vbCrLf & "Date due: 12/30/2026,23:59" & vbCrLf)
             Assert.Equal(Initialize & "checkout" & vbCrLf & "User ID: 21234000123456" & vbCrLf & "Date due: 12/30/2026,23:59" & vbCrLf & vbCrLf, run.Job(1))
+            run.Send("checkin" & vbCrLf & "User ID: 21234000123456" & vbCrLf)
+            Assert.Equal(Initialize & "checkin" & vbCrLf & "User ID: 21234000123456", run.Job(2))
         End Using
     End Sub
 

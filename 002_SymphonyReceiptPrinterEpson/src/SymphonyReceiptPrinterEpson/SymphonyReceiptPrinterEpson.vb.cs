@@ -143,6 +143,7 @@ namespace SymphonyReceiptPrinterEpson
 		private static bool[] pipeOpen = new bool[pipeServer.GetUpperBound(0) + 1];
 		private static IAsyncResult[] myPipeResult = new IAsyncResult[pipeServer.GetUpperBound(0) + 1];
 		private static string myErrorString = "";
+		private static readonly object receiptLock = new object();
 		public static string ckoreceipt = "";
 		public static long dateprevcko = 1;
 		private enum FirstNameSize
@@ -229,6 +230,7 @@ namespace SymphonyReceiptPrinterEpson
 			myWhiteSpaceBottom = 1;
 			myAutoCut = true;
 			myConfigHorizon = true;
+			myHoldType = HoldType.Slip;
 			myHoldDate = HoldDate.Right;
 			myHoldDateAdd = 7;
 			myHoldDateYear = false;
@@ -316,7 +318,7 @@ namespace SymphonyReceiptPrinterEpson
 			for (i = 0; i <= loopTo; i++)
 			{
 				pipeServer[i] = new NamedPipeServerStream("HZReceipt", PipeDirection.In, 10, PipeTransmissionMode.Byte, PipeOptions.Asynchronous);
-				myPipeResult[i] = pipeServer[i].BeginWaitForConnection(pipeAsyncCallBack, pipeOpen[i]);
+				myPipeResult[i] = pipeServer[i].BeginWaitForConnection(pipeAsyncCallBack, i);
 				pipeOpen[i] = true;
 			}
 			Console.WriteLine("Beginning Run Loop");
@@ -342,9 +344,12 @@ namespace SymphonyReceiptPrinterEpson
 
 		public static void HandleReload(object sender, EventArgs e)
 		{
-			myErrorString = string.Empty;
-			LoadConfigFile();
-			LoadAgencies();
+			lock (receiptLock)
+			{
+				myErrorString = string.Empty;
+				LoadConfigFile();
+				LoadAgencies();
+			}
 			if (myErrorString.Length > 0)
 			{
 				myNotifyIcon.ShowBalloonTip(30, "Symphony Receipt Printer", myErrorString.Trim(), ToolTipIcon.Warning);
@@ -723,7 +728,7 @@ namespace SymphonyReceiptPrinterEpson
 				myNode = myDocument.SelectSingleNode("HZReceipt/PaymentSlips/PrintTwice");
 				if (myNode != null) int.TryParse(myNode.InnerText, out myPaymentSlip2X);
 				myNode = myDocument.SelectSingleNode("HZReceipt/HoldSlips/MaskUserBarcode");
-				if (myNode != null) int.TryParse(myNode.InnerText, out myPaymentPatronBarcodeMask);
+				if (myNode != null) int.TryParse(myNode.InnerText, out myHoldPatronBarcodeMask);
 				myNode = myDocument.SelectSingleNode("HZReceipt/HoldSlips/Type");
 				if (myNode != null)
 				{
@@ -1032,6 +1037,7 @@ namespace SymphonyReceiptPrinterEpson
                         break;
                     default:
                         newreceipt += receipt;
+                        ProcessPrintandCut(ref newreceipt);
                         break;
                 }
 			}
@@ -1768,7 +1774,7 @@ namespace SymphonyReceiptPrinterEpson
 			var loopTo = pipeServer.GetUpperBound(0);
 			for (i = 0; i <= loopTo; i++)
 			{
-				if (ReferenceEquals(result, myPipeResult[i]))
+				if (Equals(result.AsyncState, i))
 				{
 					break;
 				}
@@ -1778,9 +1784,9 @@ namespace SymphonyReceiptPrinterEpson
 			reader = new StreamReader(pipeServer[i]);
 			myReceiptText = reader.ReadToEnd();
 			pipeServer[i].Disconnect();
-			myPipeResult[i] = pipeServer[i].BeginWaitForConnection(pipeAsyncCallBack, pipeOpen[i]);
+			myPipeResult[i] = pipeServer[i].BeginWaitForConnection(pipeAsyncCallBack, i);
 			if (myReceiptText.Trim().Length > 0)
-				ProcessReceipt(ref myReceiptText);
+				lock (receiptLock) ProcessReceipt(ref myReceiptText);
 		}
 	}
 }

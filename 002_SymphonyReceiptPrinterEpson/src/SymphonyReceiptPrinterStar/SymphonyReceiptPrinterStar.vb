@@ -52,7 +52,7 @@ Module SymphonyReceiptPrinterStar
     Friend Const starSizeQuadruple As String = _
         ESC + "i" + Chr(3) + Chr(3)
     Friend Const starSizeQuintuple As String = _
-        ESC + "i" + Chr(3) + Chr(3)
+        ESC + "i" + Chr(4) + Chr(4)
     Friend Const starSizeSextuple As String = _
         ESC + "i" + Chr(5) + Chr(5)
     Friend Const starSizeTripleWide As String = _
@@ -203,6 +203,9 @@ Module SymphonyReceiptPrinterStar
     ' Error String
     Dim myErrorString As String = ""
 
+    ' One receipt or reload at a time
+    Dim receiptLock As New Object
+
     Private Sub SettingsReset()
         myPrinter = ""
         myMessageFile1 = ""
@@ -214,6 +217,7 @@ Module SymphonyReceiptPrinterStar
         myAutoCut = True
         myConfigHorizon = True
 
+        myHoldType = HoldType.Slip
         myHoldDate = HoldDate.Right
         myHoldDateAdd = 7
         myHoldDateYear = False
@@ -268,6 +272,8 @@ Module SymphonyReceiptPrinterStar
         myHoldWrapperAlign = WrapperAlign.Left
 
         myRenewalSlips = 0
+        myPaymentSlips = 0
+        myPaymentPatronBarcodeMask = 0
     End Sub
 
     <STAThread()>
@@ -307,7 +313,7 @@ Module SymphonyReceiptPrinterStar
         Console.WriteLine("Opening Pipes")
         For I As Integer = 0 To pipeServer.GetUpperBound(0)
             pipeServer(I) = New NamedPipeServerStream("HZReceipt", PipeDirection.In, 10, PipeTransmissionMode.Byte, PipeOptions.Asynchronous)
-            myPipeResult(I) = pipeServer(I).BeginWaitForConnection(pipeAsyncCallBack, pipeOpen(I))
+            myPipeResult(I) = pipeServer(I).BeginWaitForConnection(pipeAsyncCallBack, I)
             pipeOpen(I) = True
         Next
 
@@ -337,13 +343,15 @@ Module SymphonyReceiptPrinterStar
     End Sub
 
     Public Sub HandleReload(ByVal sender As Object, ByVal e As EventArgs)
-        myErrorString = String.Empty
+        SyncLock receiptLock
+            myErrorString = String.Empty
 
-        ' Read in config files
-        LoadConfigFile()
+            ' Read in config files
+            LoadConfigFile()
 
-        ' Read in agency codes
-        LoadAgencies()
+            ' Read in agency codes
+            LoadAgencies()
+        End SyncLock
 
         If myErrorString.Length > 0 Then
             myNotifyIcon.ShowBalloonTip(30, "Symphony Receipt Printer", myErrorString.Trim, ToolTipIcon.Warning)
@@ -760,7 +768,7 @@ Module SymphonyReceiptPrinterStar
         End If
         myXMLFilePointer = myXML.SelectSingleNode("HZReceipt/HoldSlips/MaskUserBarcode")
         If Not myXMLFilePointer Is Nothing Then
-            Integer.TryParse(myXMLFilePointer.InnerText, myPaymentPatronBarcodeMask)
+            Integer.TryParse(myXMLFilePointer.InnerText, myHoldPatronBarcodeMask)
         End If
 
         '###############################################################
@@ -1036,6 +1044,7 @@ Module SymphonyReceiptPrinterStar
                     End If
                 Case Else
                     newSlip &= receipt
+                    ProcessPrintandCut(newSlip)
             End Select
         Else
             newSlip &= receipt
@@ -1695,7 +1704,7 @@ Module SymphonyReceiptPrinterStar
 
         ' Figure out which pipe made the connection
         For myConn = 0 To pipeServer.GetUpperBound(0)
-            If result Is myPipeResult(myConn) Then
+            If result.AsyncState.Equals(myConn) Then
                 Exit For
             End If
         Next
@@ -1718,10 +1727,14 @@ Module SymphonyReceiptPrinterStar
         pipeServer(myConn).Disconnect()
 
         ' Relinquish the connection
-        myPipeResult(myConn) = pipeServer(myConn).BeginWaitForConnection(pipeAsyncCallBack, pipeOpen(myConn))
+        myPipeResult(myConn) = pipeServer(myConn).BeginWaitForConnection(pipeAsyncCallBack, myConn)
 
         ' Process it.
-        If Not myMsg.Trim.Length = 0 Then ProcessReceipt(myMsg)
+        If Not myMsg.Trim.Length = 0 Then
+            SyncLock receiptLock
+                ProcessReceipt(myMsg)
+            End SyncLock
+        End If
 
     End Sub
 
