@@ -8,7 +8,6 @@ using System.IO.Pipes;
 using System.Text.RegularExpressions;
 using System.Drawing;
 using System.Reflection;
-using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
@@ -103,7 +102,7 @@ namespace SymphonyReceiptPrinterEpson
 		private static bool myHoldWrapper = false;
 		private static SymphonyReceiptPrinter.WrapperAlign myHoldWrapperAlign = WrapperAlign.Left;
 		private static SymphonyReceiptPrinter.WrapperTextSize myHoldWrapperTextSize = WrapperTextSize.Doubl;
-		private static string myHoldWrapperLastName = Conversions.ToString(4);
+		private static string myHoldWrapperLastName = "4";
 		private static bool myHoldWrapperLastNameVertical = false;
 		private static SymphonyReceiptPrinter.WrapperSeparator1 myHoldWrapperSeparator1 = WrapperSeparator1.NewLine;
 		private static int myHoldWrapperFirstName = 4;
@@ -266,7 +265,7 @@ namespace SymphonyReceiptPrinterEpson
 			myTransitHoldText = "";
 			MyTransitLibraryText = "";
 			myHoldWrapper = false;
-			myHoldWrapperLastName = Conversions.ToString(4);
+			myHoldWrapperLastName = "4";
 			myHoldWrapperLastNameVertical = false;
 			myHoldWrapperSeparator1 = WrapperSeparator1.NewLine;
 			myHoldWrapperFirstName = 4;
@@ -389,10 +388,9 @@ namespace SymphonyReceiptPrinterEpson
 				catch (Exception ex)
 				{
 					ProjectData.SetProjectError(ex);
-					Exception e = ex;
 					myErrorString += "Failed to load " + Environment.GetCommandLineArgs()[1] + "\r\n";
 					Console.WriteLine("Failed to load " + Environment.GetCommandLineArgs()[1]);
-					Console.WriteLine("Error: " + e.Message);
+					Console.WriteLine("Error: " + ex.Message);
 					intDocumentLoaded = false;
 					ProjectData.ClearProjectError();
 				}
@@ -409,10 +407,9 @@ namespace SymphonyReceiptPrinterEpson
 				catch (Exception ex)
 				{
 					ProjectData.SetProjectError(ex);
-					Exception e = ex;
 					myErrorString += "Failed to load settings.xml\r\n";
 					Console.WriteLine("Failed to load settings.xml");
-					Console.WriteLine("Error: " + e.Message);
+					Console.WriteLine("Error: " + ex.Message);
 					intDocumentLoaded = false;
 					ProjectData.ClearProjectError();
 				}
@@ -429,10 +426,9 @@ namespace SymphonyReceiptPrinterEpson
 				catch (Exception ex)
 				{
 					ProjectData.SetProjectError(ex);
-					Exception e = ex;
 					myErrorString += "Failed to load " + Application.StartupPath + "\\settings.xml\r\n";
 					Console.WriteLine("Failed to load " + Application.StartupPath + "\\settings.xml");
-					Console.WriteLine("Error: " + e.Message);
+					Console.WriteLine("Error: " + ex.Message);
 					intDocumentLoaded = false;
 					ProjectData.ClearProjectError();
 				}
@@ -519,10 +515,9 @@ namespace SymphonyReceiptPrinterEpson
 								catch (Exception ex)
 								{
 									ProjectData.SetProjectError(ex);
-									Exception e = ex;
 									myErrorString += "Could not update local config file from common config.\r\n";
 									Console.WriteLine("Could not update local config file from common config file.");
-									Console.WriteLine("Error: " + e.Message);
+									Console.WriteLine("Error: " + ex.Message);
 									ProjectData.ClearProjectError();
 								}
 							}
@@ -530,10 +525,9 @@ namespace SymphonyReceiptPrinterEpson
 						catch (Exception ex)
 						{
 							ProjectData.SetProjectError(ex);
-							Exception e = ex;
 							myErrorString += "Could not load common config.\r\nUsing local config.\r\n";
 							Console.WriteLine("Could not load common config file.");
-							Console.WriteLine("Error: " + e.Message);
+							Console.WriteLine("Error: " + ex.Message);
 							Console.WriteLine("Resuming read of local config file.");
 							ProjectData.ClearProjectError();
 						}
@@ -888,17 +882,15 @@ namespace SymphonyReceiptPrinterEpson
 			catch (Exception ex)
 			{
 				ProjectData.SetProjectError(ex);
-				Exception e = ex;
 				myErrorString += "Could not load agencies file.\r\nTransit Slip Agency Support Disabled.\r\n";
 				Console.WriteLine("Agencies Load Error:");
-				Console.WriteLine(e.Message);
+				Console.WriteLine(ex.Message);
 				Console.WriteLine("Transit Slip Agency Support Disabled");
 				myAgenciesDisabled = true;
 				ProjectData.ClearProjectError();
 			}
 		}
 		
-		[MethodImpl(MethodImplOptions.NoInlining | MethodImplOptions.NoOptimization)]
 		private static void FatalError(string ErrorString)
 		{
 			if (myErrorString.Length > 0)
@@ -961,9 +953,9 @@ namespace SymphonyReceiptPrinterEpson
                         if (myHoldWrapper)
                         {
                             if (myHoldWrapperWhiteSpaceTop > 9) myHoldWrapperWhiteSpaceTop = 9;
-                            string wt = epsonLineFeedAmount10 + epsonLineFeed + Conversions.ToString(Strings.Chr(20 * myHoldWrapperWhiteSpaceTop)) + "\r\n";
+                            string wt = epsonLineFeedAmount10 + epsonLineFeed + Strings.Chr(20 * myHoldWrapperWhiteSpaceTop) + "\r\n";
                             if (myHoldWrapperWhiteSpaceBottom > 9) myHoldWrapperWhiteSpaceBottom = 9;
-                            string wb = epsonLineFeedAmount10 + epsonLineFeed + Conversions.ToString(Strings.Chr(20 * myHoldWrapperWhiteSpaceBottom)) + "\r\n";
+                            string wb = epsonLineFeedAmount10 + epsonLineFeed + Strings.Chr(20 * myHoldWrapperWhiteSpaceBottom) + "\r\n";
                             newreceipt = newreceipt + wt + receipt + wb;
                         }
                         else
@@ -974,7 +966,7 @@ namespace SymphonyReceiptPrinterEpson
                         if (!myHoldWrapper)
                         {
                             if (myHoldWhiteSpaceBottom > 5) myHoldWhiteSpaceBottom = 5;
-                            if (myHoldWhiteSpaceBottom > 0) newreceipt = newreceipt + epsonLineFeedAmount10 + epsonLineFeed + Conversions.ToString(Strings.Chr(20 * myHoldWhiteSpaceBottom)) + "\r\n";
+                            if (myHoldWhiteSpaceBottom > 0) newreceipt = newreceipt + epsonLineFeedAmount10 + epsonLineFeed + Strings.Chr(20 * myHoldWhiteSpaceBottom) + "\r\n";
                         }
 
                         if (myAutoCut) newreceipt += "-->End of Slip<--";
@@ -1050,7 +1042,7 @@ namespace SymphonyReceiptPrinterEpson
 		private static void ProcessWhiteSpaceTop(ref string newreceipt)
 		{
 			if (myWhiteSpaceTop > 5) myWhiteSpaceTop = 5;
-			if (myWhiteSpaceTop > 0) newreceipt = newreceipt + epsonLineFeedAmount10 + epsonLineFeed + Conversions.ToString(Strings.Chr(20 * myWhiteSpaceTop)) + "\r\n";
+			if (myWhiteSpaceTop > 0) newreceipt = newreceipt + epsonLineFeedAmount10 + epsonLineFeed + Strings.Chr(20 * myWhiteSpaceTop) + "\r\n";
 		}
 
 		private static void ProcessPrintandCut(ref string newreceipt)
@@ -1061,7 +1053,7 @@ namespace SymphonyReceiptPrinterEpson
 			if (m.Success)
 			{
 				if (myCheckoutWhiteSpaceBottom > 5) myCheckoutWhiteSpaceBottom = 5;
-				if (myCheckoutWhiteSpaceBottom > 0) newreceipt = newreceipt + epsonLineFeedAmount10 + epsonLineFeed + Conversions.ToString(Strings.Chr(10 * myCheckoutWhiteSpaceBottom)) + "\r\n";
+				if (myCheckoutWhiteSpaceBottom > 0) newreceipt = newreceipt + epsonLineFeedAmount10 + epsonLineFeed + Strings.Chr(10 * myCheckoutWhiteSpaceBottom) + "\r\n";
 				newreceipt = newreceipt + "\r\n \r\n \r\n" + epsonLineFeed + "\u0014\r\n";
 				if (myAutoCut) newreceipt = newreceipt + epsonCutPaper;
 			}
@@ -1086,22 +1078,22 @@ namespace SymphonyReceiptPrinterEpson
 		
 		private static void ProcessHold(ref string receipt)
 		{
-			string holddate = "", phone = "", firstName = "", lastName = "", midEpsonSizeNormal = "";
+			string holddate = "", title = "", firstName = "", lastName = "", lastNameCode = "";
 			switch (myHoldLastNameSize)
 			{
 				case LastNameSize.Doubl:
 					{
-						midEpsonSizeNormal = epsonSizeDouble;
+						lastNameCode = epsonSizeDouble;
 						break;
 					}
 				case LastNameSize.Tripl:
 					{
-						midEpsonSizeNormal = epsonSizeTriple;
+						lastNameCode = epsonSizeTriple;
 						break;
 					}
 				case LastNameSize.Normal:
 					{
-						midEpsonSizeNormal = epsonSizeNormal;
+						lastNameCode = epsonSizeNormal;
 						break;
 					}
 			}
@@ -1157,7 +1149,7 @@ namespace SymphonyReceiptPrinterEpson
 						holddate = myDate.Substring(0, myDate.Length - 5);
 					}
 				}
-				holddate = epsonSizeDouble + holddate + (char)29 + "!" + (char)0 + "\r\n";
+				holddate = epsonSizeDouble + holddate + epsonSizeNormal + "\r\n";
 				switch (myHoldDate)
 				{
 					case HoldDate.Right:
@@ -1174,7 +1166,7 @@ namespace SymphonyReceiptPrinterEpson
 			}
 			var m4 = holdTitleRegex.Match(receipt);
 			if (m4.Success)
-				phone = m4.Groups[1].ToString();
+				title = m4.Groups[1].ToString();
 			var m3 = holdUserNameRegex.Match(receipt);
 			string newname = "";
 			if (!m3.Success)
@@ -1218,10 +1210,10 @@ namespace SymphonyReceiptPrinterEpson
 					}
 				}
 				if ((myHoldNamePosition & HoldNamePosition.TopFlipped) != 0)
-					newname = myHoldFirstNameCode + firstName + "\r\n" + midEpsonSizeNormal + lastName + epsonSizeNormal;
+					newname = myHoldFirstNameCode + firstName + "\r\n" + lastNameCode + lastName + epsonSizeNormal;
 				else
 				{
-					newname = midEpsonSizeNormal + lastName + "\r\n" + myHoldFirstNameCode + firstName + epsonSizeNormal;
+					newname = lastNameCode + lastName + "\r\n" + myHoldFirstNameCode + firstName + epsonSizeNormal;
 				}
 				switch (myHoldNamePosition)
 				{
@@ -1243,14 +1235,14 @@ namespace SymphonyReceiptPrinterEpson
 						{
 							if (newname.Length > 0 | holddate.Length > 0)
 								newname = "\r\n\r\n" + newname;
-							receipt = receipt + newname + (char)27 + "d" + (char)1 + holddate;
+							receipt = receipt + newname + epsonLineFeed + (char)1 + holddate;
 							break;
 						}
 					case HoldNamePosition.BottomFlipped:
 						{
 							if (newname.Length > 0 | holddate.Length > 0)
 								newname = "\r\n\r\n" + newname;
-							receipt = receipt + "\r\n" + (char)27 + "\x7B" + (char)1 + newname + (char)27 + "d" + (char)1 + holddate + epsonInvertOff;
+							receipt = receipt + "\r\n" + epsonInvertOn + newname + epsonLineFeed + (char)1 + holddate + epsonInvertOff;
 							break;
 						}
 				}
@@ -1271,7 +1263,7 @@ namespace SymphonyReceiptPrinterEpson
 				}
 				if (printUserBarcode)
 				{
-					string barcodeData = epsonAlignCenter + epsonBarcodeHeight + epsonBarcodeWidth + epsonBarcodePrint + Conversions.ToString(Strings.Chr(userid.Length)) + userid + "\r\n";
+					string barcodeData = epsonAlignCenter + epsonBarcodeHeight + epsonBarcodeWidth + epsonBarcodePrint + Strings.Chr(userid.Length) + userid + "\r\n";
 					receipt = barcodeData + receipt;
 				}
 				receipt = Regex.Replace(receipt, "-->User Barcode<--", "");
@@ -1281,7 +1273,7 @@ namespace SymphonyReceiptPrinterEpson
 					if (myHoldPatronBarcodeMask > 14) myHoldPatronBarcodeMask = 14;
 					receipt = Regex.Replace(receipt, "^(.*User ID ).*(\\d{" + myHoldPatronBarcodeMask.ToString() + "}[^0-9]*)$", "$1" + new string('*',14 - myHoldPatronBarcodeMask) + "$2", RegexOptions.Multiline);
 				}
-				if (myHoldPhoneLarger) receipt = Regex.Replace(receipt, "^Phone number: (.*)", "\u001D!\u0011$1\u001D!\0", RegexOptions.Multiline);
+				if (myHoldPhoneLarger) receipt = Regex.Replace(receipt, "^Phone number: (.*)", epsonSizeDouble + "$1" + epsonSizeNormal, RegexOptions.Multiline);
 				if (!myHoldCircDate) receipt = Regex.Replace(receipt, "^\u001Ba\u0001\\d\\d/\\d\\d/\\d\\d  \\d\\d:\\d\\d[AP]M.*\\n", "", RegexOptions.Multiline);
 				if (myHoldCommentEnhance)
 				{
@@ -1289,7 +1281,7 @@ namespace SymphonyReceiptPrinterEpson
 					string myComment = "";
 					if (m5.Success)
 						myComment = m5.Groups[1].ToString().Trim();
-					receipt = "" + myComment + "\u001D!\0\u001Ba\0\r\n" + receipt;
+					receipt = "" + myComment + epsonSizeNormal + epsonAlignLeft + "\r\n" + receipt;
 				}
 				if (myHoldWrapper)
 				{
@@ -1297,7 +1289,7 @@ namespace SymphonyReceiptPrinterEpson
 					string wLPhone = "";
 					string wHUntil, wAlign;
 					string wTSize;
-					string phoneComments = "";
+					string comment = "";
 					switch (myHoldWrapperAlign)
 					{
 						case WrapperAlign.Left:
@@ -1330,9 +1322,9 @@ namespace SymphonyReceiptPrinterEpson
 						if (myHoldWrapperLastNameVertical)
 						{
 							// vertical: split it up into letters and insert carriage returns.
-							System.Text.StringBuilder sb1 = new System.Text.StringBuilder();
+							StringBuilder sb1 = new StringBuilder();
 							foreach (var letter in wLName)
-								sb1.Append("\r\n" + Conversions.ToString(letter));
+								sb1.Append("\r\n" + letter);
 							wLName = sb1.ToString();
 						}
 					}
@@ -1342,7 +1334,7 @@ namespace SymphonyReceiptPrinterEpson
 					}
 					if (myHoldWrapperFirstName > 0)
 					{
-						Regex r6 = new Regex("(^\\w{1," + Conversions.ToString(myHoldWrapperFirstName) + "})");
+						Regex r6 = new Regex("(^\\w{1," + myHoldWrapperFirstName + "})");
 						Match m6 = r6.Match(firstName);
 						wFName = m6.Groups[0].ToString().Trim();
 					}
@@ -1353,7 +1345,7 @@ namespace SymphonyReceiptPrinterEpson
 					if (myHoldWrapperUserID > 0)
 					{
 						var myuser = m3b.Groups[2].ToString().Trim();
-						Regex r7 = new Regex("(\\d{1," + Conversions.ToString(myHoldWrapperUserID) + "})$");
+						Regex r7 = new Regex("(\\d{1," + myHoldWrapperUserID + "})$");
 						Match m7 = r7.Match(myuser);
 						wUserID = m7.Groups[1].ToString().Trim();
 					}
@@ -1478,8 +1470,8 @@ namespace SymphonyReceiptPrinterEpson
 					}
 					Match m10 = holdCommentRegex.Match(receipt);
 					if (m10.Success)
-						phoneComments = m10.Groups[1].ToString().Trim();
-					receipt = holddate + wAlign + wTSize + wLName + wSep1 + wFName + wSep2 + wUserID + wSep3 + wLPhone + "" + phone + "\r\n" + phoneComments + epsonSizeNormal + "\r\n" + wHUntil + epsonAlignLeft;
+						comment = m10.Groups[1].ToString().Trim();
+					receipt = holddate + wAlign + wTSize + wLName + wSep1 + wFName + wSep2 + wUserID + wSep3 + wLPhone + "" + title + "\r\n" + comment + epsonSizeNormal + "\r\n" + wHUntil + epsonAlignLeft;
 				}
 			}
 			if (!myHoldWrapper)
@@ -1489,13 +1481,13 @@ namespace SymphonyReceiptPrinterEpson
 		private static void ProcessTransit(ref string receipt)
 		{
 			int slipType = 0;
-			string transitTo = "Unknown", Item = "Unknown", ItemColor = "______", branchN = string.Empty;
+			string transitTo = "Unknown", transitFrom = "Unknown", ItemColor = "______", branchN = string.Empty;
 			Match m = transitToRegex.Match(receipt);
 			if (m.Success)
 				transitTo = m.Groups[1].ToString().Trim();
 			m = transitLibraryRegex.Match(receipt);
 			if (m.Success)
-				Item = m.Groups[1].ToString().Trim();
+				transitFrom = m.Groups[1].ToString().Trim();
 			if (!myAgenciesDisabled)
 			{
 				XmlNode agencyNode = null;
@@ -1537,22 +1529,22 @@ namespace SymphonyReceiptPrinterEpson
 					if (m2.Success)
 					{
 						if (myAutoCut)
-							receipt = "" + m2.Groups[1].ToString() + "\r\n" + m2.Groups[2].ToString() + "\r\n" + (char)27 + "a" + (char)0 + (char)29 + "!" + (char)0 + "-->End of Slip<--";
+							receipt = "" + m2.Groups[1].ToString() + "\r\n" + m2.Groups[2].ToString() + "\r\n" + epsonAlignLeft + epsonSizeNormal + "-->End of Slip<--";
 						else
 						{
-							receipt = "" + m2.Groups[1].ToString() + "\r\n" + m2.Groups[2].ToString() + "\r\n" + (char)27 + "a" + (char)0 + (char)29 + "!" + (char)0;
+							receipt = "" + m2.Groups[1].ToString() + "\r\n" + m2.Groups[2].ToString() + "\r\n" + epsonAlignLeft + epsonSizeNormal;
 						}
 					}
 				}
 				else
 				{
-					if (myAutoCut) receipt = "" + transitTo + "\r\n" + (char)27 + "a" + (char)0 + (char)29 + "!" + (char)0 + "-->End of Slip<--"; else
+					if (myAutoCut) receipt = "" + transitTo + "\r\n" + epsonAlignLeft + epsonSizeNormal + "-->End of Slip<--"; else
 					{
-						receipt = "" + transitTo + "\r\n" + (char)27 + "a" + (char)0 + (char)29 + "!" + (char)0;
+						receipt = "" + transitTo + "\r\n" + epsonAlignLeft + epsonSizeNormal;
 					}
 				}
 				if (myTransitMiniWhiteSpaceBottom > 5) myTransitMiniWhiteSpaceBottom = 5;
-				if (myTransitMiniWhiteSpaceBottom > 0) receipt = receipt + epsonLineFeedAmount10 + epsonLineFeed + Conversions.ToString(Strings.Chr(20 * myTransitMiniWhiteSpaceBottom)) + "\r\n";
+				if (myTransitMiniWhiteSpaceBottom > 0) receipt = receipt + epsonLineFeedAmount10 + epsonLineFeed + Strings.Chr(20 * myTransitMiniWhiteSpaceBottom) + "\r\n";
 			}
 			else
 			{
@@ -1561,13 +1553,13 @@ namespace SymphonyReceiptPrinterEpson
 					Match m3 = transitUserNameRegex.Match(receipt);
 					string username = "";
 					username = m3.Groups[1].ToString().Trim();
-					string usernamePrint = epsonSizeDouble + username + (char)29 + "!" + (char)0 + "\r\n";
+					string usernamePrint = epsonSizeDouble + username + epsonSizeNormal + "\r\n";
 					receipt = Regex.Replace(receipt, "User name:.*", "");
 					xSlip += usernamePrint;
 				}
 				xSlip = xSlip + epsonAlignCenter + epsonSizeSextuple + ItemColor + "\r\n";
 				xSlip = xSlip + epsonSizeDouble + transitTo + "\r\n";
-				xSlip = xSlip + (char)29 + "!" + (char)0 + branchN + "\r\n" + (char)27 + "a" + (char)0;
+				xSlip = xSlip + epsonSizeNormal + branchN + "\r\n" + epsonAlignLeft;
 				if (slipType == 3) receipt = Regex.Replace(receipt, "User name:.*", "");
 				if (myTransitSlipEnhance)
 				{
@@ -1575,13 +1567,13 @@ namespace SymphonyReceiptPrinterEpson
 					string reason = "";
 					reason = m4.Groups[1].ToString().Trim();
 					if (Operators.CompareString(reason, "HOLD", false) == 0)
-						xSlip = xSlip + epsonSizeDouble + myTransitHoldText + (char)29 + "!" + (char)0 + "\r\n";
+						xSlip = xSlip + epsonSizeDouble + myTransitHoldText + epsonSizeNormal + "\r\n";
 					else if (Operators.CompareString(reason, "LIBRARY", false) == 0)
-						xSlip = xSlip + epsonSizeDouble + MyTransitLibraryText + (char)29 + "!" + (char)0 + "\r\n";
+						xSlip = xSlip + epsonSizeDouble + MyTransitLibraryText + epsonSizeNormal + "\r\n";
 				}
 				receipt = xSlip + receipt;
 				if (myTransitWhiteSpaceBottom > 5) myTransitWhiteSpaceBottom = 5;
-				if (myTransitWhiteSpaceBottom > 0) receipt = receipt + epsonLineFeedAmount10 + epsonLineFeed + Conversions.ToString(Strings.Chr(20 * myTransitWhiteSpaceBottom)) + "\r\n";
+				if (myTransitWhiteSpaceBottom > 0) receipt = receipt + epsonLineFeedAmount10 + epsonLineFeed + Strings.Chr(20 * myTransitWhiteSpaceBottom) + "\r\n";
 			}
 		}
 
@@ -1641,15 +1633,15 @@ namespace SymphonyReceiptPrinterEpson
 				receipt = Regex.Replace(receipt, "Date due: (.*)", "$0\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
 			else if (myCheckoutDueDates == 1)
 			{
-                receipt = Regex.Replace(receipt, "Date due: (\\d*/\\d*/\\d\\d\\d\\d)(.*)", "\u001D!\u0011Due: $1\u001D!\0\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
-                receipt = Regex.Replace(receipt, "Date due: ([A-Z]*)", "\u001D!\u0011Due: $1\u001D!\0\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
-                receipt = Regex.Replace(receipt, "Date due: (\\d*/\\d*/\\d\\d\\d\\d)", "\u001D!\u0011Due: $1\u001D!\0\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
+                receipt = Regex.Replace(receipt, "Date due: (\\d*/\\d*/\\d\\d\\d\\d)(.*)", epsonSizeDouble + "Due: $1" + epsonSizeNormal + "\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
+                receipt = Regex.Replace(receipt, "Date due: ([A-Z]*)", epsonSizeDouble + "Due: $1" + epsonSizeNormal + "\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
+                receipt = Regex.Replace(receipt, "Date due: (\\d*/\\d*/\\d\\d\\d\\d)", epsonSizeDouble + "Due: $1" + epsonSizeNormal + "\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
 			}
 			else if (myCheckoutDueDates == 2)
 			{
-                receipt = Regex.Replace(receipt, "Date due: (\\d*/\\d*/\\d\\d\\d\\d)(.*)", "\u001BE\u0001Due: $1\u001BE\0\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
-                receipt = Regex.Replace(receipt, "Date due: ([A-Z]*)", "\u001BE\u0001Due: $1\u001BE\0\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
-                receipt = Regex.Replace(receipt, "Date due: (\\d*/\\d*/\\d\\d\\d\\d)", "\u001D!\u0011Due: $1\u001D!\0\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
+                receipt = Regex.Replace(receipt, "Date due: (\\d*/\\d*/\\d\\d\\d\\d)(.*)", epsonEmphasisOn + "Due: $1" + epsonEmphasisOff + "\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
+                receipt = Regex.Replace(receipt, "Date due: ([A-Z]*)", epsonEmphasisOn + "Due: $1" + epsonEmphasisOff + "\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
+                receipt = Regex.Replace(receipt, "Date due: (\\d*/\\d*/\\d\\d\\d\\d)", epsonSizeDouble + "Due: $1" + epsonSizeNormal + "\r\n" + separator + space + "\r\n", RegexOptions.Multiline);
 			}
 		}
 
@@ -1685,15 +1677,14 @@ namespace SymphonyReceiptPrinterEpson
                 {
                     string message = File.ReadAllText(myMessageFile1);
                     if (message.Length > 0)
-                        message = "\r\n \r\n\u001Ba\u0001************************************\r\n" + message + "\r\n************************************\r\n\u001Ba\0";
+                        message = "\r\n \r\n" + epsonAlignCenter + "************************************\r\n" + message + "\r\n************************************\r\n" + epsonAlignLeft;
                     msg1 = message;
                 }
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    Exception e = ex;
                     Console.WriteLine("Could not open/read top message file: " + myMessageFile1);
-                    Console.WriteLine("Error:" + e.Message);
+                    Console.WriteLine("Error:" + ex.Message);
                     msg1 = "";
                     ProjectData.ClearProjectError();
                 }
@@ -1713,15 +1704,14 @@ namespace SymphonyReceiptPrinterEpson
                 {
                     string message = File.ReadAllText(myMessageFile2);
                     if (message.Length > 0)
-                        message = "\r\n \r\n\u001Ba\u0001************************************\r\n" + message + "\r\n************************************\r\n\u001Ba\0";
+                        message = "\r\n \r\n" + epsonAlignCenter + "************************************\r\n" + message + "\r\n************************************\r\n" + epsonAlignLeft;
                     msg2 = message;
                 }
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    Exception e = ex;
                     Console.WriteLine("Could not open/read bottom message file: " + myMessageFile2);
-                    Console.WriteLine("Error:" + e.Message);
+                    Console.WriteLine("Error:" + ex.Message);
                     msg2 = "";
                     ProjectData.ClearProjectError();
                 }
