@@ -923,17 +923,16 @@ Module SymphonyReceiptPrinterStar
     End Sub
 
     Private Sub ProcessReceipt(ByRef receipt As String)
-        Static RX As New Regex("(^\w*)")
+        Static receiptTypeRegex As New Regex("(^\w*)")
 
         ' Filter Receipt Type:
         Dim newSlip As String = epsonInitialize
         Dim r As Match
-        Dim noPrint As Integer = 0
 
         If receipt.Length = 0 Then
             Exit Sub
         End If
-        r = RX.Match(receipt)
+        r = receiptTypeRegex.Match(receipt)
         Console.WriteLine(receipt)
 
         ' Clean up receipt
@@ -974,7 +973,6 @@ Module SymphonyReceiptPrinterStar
                         newSlip &= receipt
                     End If
                     ' Cut off top of first header
-                    noPrint = 0
                     If myHoldWrapper = False Then
                         If myHoldWhiteSpaceBottom > 5 Then myHoldWhiteSpaceBottom = 5
                         If myHoldWhiteSpaceBottom > 0 Then newSlip &= starLineFeed & Chr(2 * myHoldWhiteSpaceBottom) & vbCrLf
@@ -1094,12 +1092,10 @@ Module SymphonyReceiptPrinterStar
 
     Private Sub ProcessHold(ByRef receipt As String)
         ' My most complex receipt
-        Static X1 As New Regex("User name:.([^,\r\n]*)(,? )(.+?)$", RegexOptions.Multiline)
-        Static X2 As New Regex("Comment: (.*)", RegexOptions.Multiline)
-        Static X3 As New Regex("User name:.*\n(.*)(.{0})$", RegexOptions.Multiline)
+        Static holdUserNameRegex As New Regex("User name:.([^,\r\n]*)(,? )(.+?)$", RegexOptions.Multiline)
+        Static holdCommentRegex As New Regex("Comment: (.*)", RegexOptions.Multiline)
+        Static holdUserNameNextLineRegex As New Regex("User name:.*\n(.*)(.{0})$", RegexOptions.Multiline)
         Dim datestring As String = ""
-        Dim namebody As String = ""
-        Dim firstnamefont As String = ""
         Dim holdlastnamesizestring As String = ""
         Dim r As Match
         Dim lastName As String
@@ -1115,14 +1111,14 @@ Module SymphonyReceiptPrinterStar
             Case LastNameSize.Normal
                 holdlastnamesizestring = starSizeNormal
         End Select
-        Static X5 As String = ""
+        Static holdfirstnamesizestring As String = ""
         Select Case myHoldFirstNameSize
             Case FirstNameSize.Doubl
-                X5 = starSizeDouble
+                holdfirstnamesizestring = starSizeDouble
             Case FirstNameSize.Tripl
-                X5 = starSizeTriple
+                holdfirstnamesizestring = starSizeTriple
             Case FirstNameSize.Normal
-                X5 = starSizeNormal
+                holdfirstnamesizestring = starSizeNormal
         End Select
 
         If myHoldDate <> HoldDate.None Then
@@ -1151,7 +1147,7 @@ Module SymphonyReceiptPrinterStar
             End If
 
             ' center date at top left and right
-            datestring = starSizeDouble & datestring & ESC & "i" & Chr(0) & Chr(0) & vbCrLf
+            datestring = starSizeDouble & datestring & starSizeNormal & vbCrLf
             Select Case myHoldDate
                 Case HoldDate.Right
                     datestring = starAlignRight & datestring & starAlignLeft
@@ -1160,10 +1156,10 @@ Module SymphonyReceiptPrinterStar
             End Select
         End If
 
-        r = X1.Match(receipt)
+        r = holdUserNameRegex.Match(receipt)
         nameheading = ""
         If r.Success = False Then
-            r = X3.Match(receipt)
+            r = holdUserNameNextLineRegex.Match(receipt)
         End If
         If r.Success Then
             If r.Groups(2).ToString.Equals(", ") Then
@@ -1190,12 +1186,11 @@ Module SymphonyReceiptPrinterStar
                         lastName = String.Join(vbCrLf, lastName.Split(" ".ToCharArray, 2))
                     End If
                 End If
-            Else
             End If
             If myHoldNamePosition And HoldNamePosition.TopFlipped Then
-                nameheading = starLineSpacing3mm & X5 & firstName & vbCrLf & holdlastnamesizestring & lastName & starSizeNormal
+                nameheading = starLineSpacing3mm & holdfirstnamesizestring & firstName & vbCrLf & holdlastnamesizestring & lastName & starSizeNormal
             Else
-                nameheading = starLineSpacing3mm & holdlastnamesizestring & lastName & vbCrLf & X5 & firstName & starSizeNormal
+                nameheading = starLineSpacing3mm & holdlastnamesizestring & lastName & vbCrLf & holdfirstnamesizestring & firstName & starSizeNormal
             End If
 
             Select Case myHoldNamePosition
@@ -1332,7 +1327,7 @@ Module SymphonyReceiptPrinterStar
                             sizeString = starSizeQuadruple
                     End Select
                 End If
-                receipt = datestring & alignStart & sizeString & lastNameString & separator1String & firstNameString & separator2String & userIDString & separator3String & lastFourString & ESC & "i" & Chr(0) & Chr(0) & vbCrLf & holdUntilString & starAlignLeft
+                receipt = datestring & alignStart & sizeString & lastNameString & separator1String & firstNameString & separator2String & userIDString & separator3String & lastFourString & starSizeNormal & vbCrLf & holdUntilString & starAlignLeft
             End If
         End If
 
@@ -1346,21 +1341,21 @@ Module SymphonyReceiptPrinterStar
         End If
 
         If myHoldPhoneLarger Then
-            receipt = Regex.Replace(receipt, "Phone number: (.*)", ESC & "i" & Chr(1) & Chr(1) & "$1" & ESC & "i" & Chr(0) & Chr(0), RegexOptions.Multiline)
+            receipt = Regex.Replace(receipt, "Phone number: (.*)", starSizeDouble & "$1" & starSizeNormal, RegexOptions.Multiline)
         End If
 
         If myHoldCircDate = False Then
-            receipt = Regex.Replace(receipt, "^" & ESC & GS & "a" & Chr(1) & "\d\d/\d\d/\d\d  \d\d:\d\d[AP]M.*\n", "", RegexOptions.Multiline)
+            receipt = Regex.Replace(receipt, "^" & starAlignCenter & "\d\d/\d\d/\d\d  \d\d:\d\d[AP]M.*\n", "", RegexOptions.Multiline)
         End If
 
         If myHoldCommentEnhance Then
-            Dim r8 As Match = X2.Match(receipt)
-            Dim x8 As String = ""
+            Dim r8 As Match = holdCommentRegex.Match(receipt)
+            Dim comment As String = ""
 
             If r8.Success Then
-                x8 = r8.Groups(1).ToString.Trim
+                comment = r8.Groups(1).ToString.Trim
             End If
-            receipt = "" & x8 & ESC & "i" & Chr(0) & Chr(0) & ESC & GS & "a" & Chr(0) & vbCrLf & receipt
+            receipt = "" & comment & starSizeNormal & starAlignLeft & vbCrLf & receipt
         End If
 
         If myHoldWrapper = False Then
@@ -1370,11 +1365,10 @@ Module SymphonyReceiptPrinterStar
 
     Private Sub ProcessTransit(ByRef receipt As String)
 
-        Static X1 As New Regex("Transit to:(.*)", RegexOptions.Multiline)
-        Static X2 As New Regex("Transit library:(.*)", RegexOptions.Multiline)
-        Static X3 As New Regex("^(.{1,20})([ -/].*)$")
-        Static X4 As New Regex("Name: (.*)", RegexOptions.Multiline)
-        Static X5 As New Regex("Transit reason:(.*)", RegexOptions.Multiline)
+        Static transitToRegex As New Regex("Transit to:(.*)", RegexOptions.Multiline)
+        Static transitLibraryRegex As New Regex("Transit library:(.*)", RegexOptions.Multiline)
+        Static transitSplitRegex As New Regex("^(.{1,20})([ -/].*)$")
+        Static transitReasonRegex As New Regex("Transit reason:(.*)", RegexOptions.Multiline)
 
         Dim r As Match
         Dim slipType As Integer = 0
@@ -1385,13 +1379,13 @@ Module SymphonyReceiptPrinterStar
         Dim newreceipt As String
 
         ' Get Destination
-        r = X1.Match(receipt)
+        r = transitToRegex.Match(receipt)
         If r.Success Then
             slipTo = r.Groups(1).ToString.Trim
         End If
 
         ' Get From Library
-        r = X2.Match(receipt)
+        r = transitLibraryRegex.Match(receipt)
         If r.Success Then
             slipFrom = r.Groups(1).ToString.Trim
         End If
@@ -1436,65 +1430,63 @@ Module SymphonyReceiptPrinterStar
         If slipType = 1 Then
             ' Two line
             If slipTo.Length > 20 Then
-                Dim r3 As Match = X3.Match(slipTo)
+                Dim r3 As Match = transitSplitRegex.Match(slipTo)
 
                 ' Split string and insert carriage return
                 If r3.Success Then
                     If myAutoCut Then
-                        receipt = "" & r3.Groups(1).ToString() & vbCrLf & r3.Groups(2).ToString() & vbCrLf & ESC & GS & "a" & Chr(0) & ESC & "i" & Chr(0) & Chr(0) & "-->End of Slip<--"
+                        receipt = "" & r3.Groups(1).ToString() & vbCrLf & r3.Groups(2).ToString() & vbCrLf & starAlignLeft & starSizeNormal & "-->End of Slip<--"
                     Else
-                        receipt = "" & r3.Groups(1).ToString() & vbCrLf & r3.Groups(2).ToString() & vbCrLf & ESC & GS & "a" & Chr(0) & ESC & "i" & Chr(0) & Chr(0)
+                        receipt = "" & r3.Groups(1).ToString() & vbCrLf & r3.Groups(2).ToString() & vbCrLf & starAlignLeft & starSizeNormal
                     End If
                 End If
             Else
                 ' Fits on 1 line
                 If myAutoCut Then
-                    receipt = "" & slipTo & vbCrLf & ESC & GS & "a" & Chr(0) & ESC & "i" & Chr(0) & Chr(0) & "-->End of Slip<--"
+                    receipt = "" & slipTo & vbCrLf & starAlignLeft & starSizeNormal & "-->End of Slip<--"
                 Else
-                    receipt = "" & slipTo & vbCrLf & ESC & GS & "a" & Chr(0) & ESC & "i" & Chr(0) & Chr(0)
+                    receipt = "" & slipTo & vbCrLf & starAlignLeft & starSizeNormal
                 End If
             End If
-            Dim transitWhiteSpaceBottom As Integer = 0
             If myTransitMiniWhiteSpaceBottom > 5 Then myTransitMiniWhiteSpaceBottom = 5
             If myTransitMiniWhiteSpaceBottom > 0 Then receipt &= starLineFeedAmount10 & starLineFeed & Chr(2 * myTransitMiniWhiteSpaceBottom) & vbCrLf
         Else
             ' Full Slip Format
             If slipType = 4 Then
-                Static X6 As New Regex("User name: (.*)", RegexOptions.Multiline)
-                Dim r6 As Match = X6.Match(receipt)
+                Static transitUserNameRegex As New Regex("User name: (.*)", RegexOptions.Multiline)
+                Dim r6 As Match = transitUserNameRegex.Match(receipt)
                 Dim userName As String = ""
                 Dim userNameString As String
 
                 userName = r6.Groups(1).ToString.Trim
-                userNameString = starSizeDouble & userName & ESC & "i" & Chr(0) & Chr(0) & vbCrLf
+                userNameString = starSizeDouble & userName & starSizeNormal & vbCrLf
                 receipt = Regex.Replace(receipt, "User name:.*", "")
                 newreceipt &= userNameString
             End If
 
             newreceipt &= "" & slipRoute & starLineSpacing3mm & vbCrLf
             newreceipt &= starSizeDouble & slipTo & starLineSpacing3mm & vbCrLf
-            newreceipt &= starSizeNormal & slipBranch & vbCrLf & ESC & GS & "a" & Chr(0) & starLineSpacing4mm
+            newreceipt &= starSizeNormal & slipBranch & vbCrLf & starAlignLeft & starLineSpacing4mm
 
             If slipType = 3 Then
                 receipt = Regex.Replace(receipt, "User name:.*", "")
             End If
 
             If myTransitSlipEnhance Then
-                Dim r5 As Match = X5.Match(receipt)
+                Dim r5 As Match = transitReasonRegex.Match(receipt)
                 Dim transitReason As String = ""
 
                 transitReason = r5.Groups(1).ToString.Trim
                 If transitReason = "HOLD" Then
-                    newreceipt &= starSizeDouble & myTransitHoldText & ESC & "i" & Chr(0) & Chr(0) & vbCrLf
+                    newreceipt &= starSizeDouble & myTransitHoldText & starSizeNormal & vbCrLf
                 ElseIf transitReason = "LIBRARY" Then
-                    newreceipt &= starSizeDouble & MyTransitLibraryText & ESC & "i" & Chr(0) & Chr(0) & vbCrLf
+                    newreceipt &= starSizeDouble & MyTransitLibraryText & starSizeNormal & vbCrLf
                 End If
             End If
 
             receipt = newreceipt & receipt
 
             ' Add filters before this point
-            Dim transitWhiteSpaceBottom As Integer = 0
             If myTransitWhiteSpaceBottom > 5 Then myTransitWhiteSpaceBottom = 5
             If myTransitWhiteSpaceBottom > 0 Then receipt = receipt & starLineFeed & Chr(2 * myTransitWhiteSpaceBottom) & vbCrLf
 
@@ -1504,13 +1496,13 @@ Module SymphonyReceiptPrinterStar
 
     Private Sub ProcessRenewal(ByRef receipt As String)
 
-        Static X1 As New Regex("Title:", RegexOptions.Multiline)
+        Static renewalTitleRegex As New Regex("Title:", RegexOptions.Multiline)
 
         Dim e As MatchCollection
         Dim Answer As Integer = 0
         Dim TitleCount As Integer = 0
 
-        e = X1.Matches(receipt)
+        e = renewalTitleRegex.Matches(receipt)
         TitleCount = e.Count
 
         If TitleCount > 0 And myRenewalSlips <> 0 Then
@@ -1518,8 +1510,6 @@ Module SymphonyReceiptPrinterStar
             If Answer = vbNo Then
                 receipt = ""
                 Exit Sub
-            Else
-
             End If
         Else
 
@@ -1562,23 +1552,23 @@ Module SymphonyReceiptPrinterStar
             receipt = Regex.Replace(receipt, "Date due: (.*)", "$0" & vbCrLf & starSeparation & vSpace & vbCrLf, RegexOptions.Multiline)
 
         ElseIf myCheckoutDueDates = 1 Then
-            receipt = Regex.Replace(receipt, "Date due: (\d*/\d*/\d\d\d\d)(.*)", ESC & "i" & Chr(1) & Chr(1) & "Due: $1" & ESC & "i" & Chr(0) & Chr(0) _
+            receipt = Regex.Replace(receipt, "Date due: (\d*/\d*/\d\d\d\d)(.*)", starSizeDouble & "Due: $1" & starSizeNormal _
                                     & vbCrLf & starSeparation & vSpace & vbCrLf, RegexOptions.Multiline)
 
-            receipt = Regex.Replace(receipt, "Date due: ([A-Z]*)", ESC & "i" & Chr(1) & Chr(1) & "Due: $1" & ESC & "i" & Chr(0) & Chr(0) _
+            receipt = Regex.Replace(receipt, "Date due: ([A-Z]*)", starSizeDouble & "Due: $1" & starSizeNormal _
                                     & vbCrLf & starSeparation & vSpace & vbCrLf, RegexOptions.Multiline)
 
-            receipt = Regex.Replace(receipt, "Date due: (\d*/\d*/\d\d\d\d)", ESC & "i" & Chr(1) & Chr(1) & "Due: $1" & ESC & "i" & Chr(0) & Chr(0) _
+            receipt = Regex.Replace(receipt, "Date due: (\d*/\d*/\d\d\d\d)", starSizeDouble & "Due: $1" & starSizeNormal _
                                         & vbCrLf & starSeparation & vSpace & vbCrLf, RegexOptions.Multiline)
         ElseIf myCheckoutDueDates = 2 Then
 
-            receipt = Regex.Replace(receipt, "Date due: (\d*/\d*/\d\d\d\d)(.*)", ESC & "E" & "Due: $1" & ESC & "F" _
+            receipt = Regex.Replace(receipt, "Date due: (\d*/\d*/\d\d\d\d)(.*)", starEmphasisOn & "Due: $1" & starEmphasisOff _
                                     & vbCrLf & starSeparation & vSpace & vbCrLf, RegexOptions.Multiline)
 
-            receipt = Regex.Replace(receipt, "Date due: ([A-Z]*)", ESC & "E" & "Due: $1" & ESC & "F" _
+            receipt = Regex.Replace(receipt, "Date due: ([A-Z]*)", starEmphasisOn & "Due: $1" & starEmphasisOff _
                                     & vbCrLf & starSeparation & vSpace & vbCrLf, RegexOptions.Multiline)
 
-            receipt = Regex.Replace(receipt, "Date due: (\d*/\d*/\d\d\d\d)", ESC & "i" & Chr(1) & Chr(1) & "Due: $1" & ESC & "i" & Chr(0) & Chr(0) _
+            receipt = Regex.Replace(receipt, "Date due: (\d*/\d*/\d\d\d\d)", starSizeDouble & "Due: $1" & starSizeNormal _
                                         & vbCrLf & starSeparation & vSpace & vbCrLf, RegexOptions.Multiline)
         End If
 
@@ -1587,12 +1577,12 @@ Module SymphonyReceiptPrinterStar
     Private Sub ProcessPayment(ByRef receipt As String)
 
         If myPaymentSlips > 0 Then
-            Static X1 As New Regex("Bill reason:", RegexOptions.Multiline)
+            Static paymentBillReasonRegex As New Regex("Bill reason:", RegexOptions.Multiline)
             Dim e As MatchCollection
             Dim Answer As Integer = 0
             Dim PaymentCount As Integer = 0
 
-            e = X1.Matches(receipt)
+            e = paymentBillReasonRegex.Matches(receipt)
             PaymentCount = e.Count
 
             If PaymentCount > 0 Then
@@ -1616,15 +1606,14 @@ Module SymphonyReceiptPrinterStar
 
         ' Check the file exists etc.
         If myMessageFile1.Length = 0 Then
-            Dim MyMessage As String = ""
-            Return MyMessage
+            Return ""
         End If
         Try
             Dim message As String = File.ReadAllText(myMessageFile1)
 
             ' Place a "***" seperator above and below messages
             If message.Length > 0 Then
-                message = starLineSpacing3mm & vbCrLf & ESC & GS & "a" & Chr(1) & "************************************" & vbCrLf & message & vbCrLf & "************************************" & vbCrLf & ESC & GS & "a" & Chr(0) & starLineSpacing4mm
+                message = starLineSpacing3mm & vbCrLf & starAlignCenter & "************************************" & vbCrLf & message & vbCrLf & "************************************" & vbCrLf & starAlignLeft & starLineSpacing4mm
             End If
 
             Return message
@@ -1639,15 +1628,14 @@ Module SymphonyReceiptPrinterStar
 
         ' Check the file exists etc.
         If myMessageFile2.Length = 0 Then
-            Dim MyMessage As String = ""
-            Return MyMessage
+            Return ""
         End If
         Try
             Dim message As String = File.ReadAllText(myMessageFile2)
 
             ' Place a "***" seperator above and below messages
             If message.Length > 0 Then
-                message = starLineSpacing3mm & vbCrLf & ESC & GS & "a" & Chr(1) & "************************************" & vbCrLf & message & vbCrLf & "************************************" & vbCrLf & ESC & GS & "a" & Chr(0) & starLineSpacing4mm
+                message = starLineSpacing3mm & vbCrLf & starAlignCenter & "************************************" & vbCrLf & message & vbCrLf & "************************************" & vbCrLf & starAlignLeft & starLineSpacing4mm
             End If
             Return message
         Catch ex As System.Exception
@@ -1663,18 +1651,18 @@ Module SymphonyReceiptPrinterStar
         receipt = receipt.Replace(Chr(12), "")
 
         ' Strip Black Line beginning 50 spaces
-        receipt = Regex.Replace(receipt, "^(?:" + ESC + GS + "a" + Chr(0) + ")? {50,}([^ ].*)\n", "", RegexOptions.Multiline)
+        receipt = Regex.Replace(receipt, "^(?:" + starAlignLeft + ")? {50,}([^ ].*)\n", "", RegexOptions.Multiline)
 
         ' Strip lines beginning with 10 spaces -- Leave Reserve slip code above
-        receipt = Regex.Replace(receipt, "^(?:" + ESC + GS + "a" + Chr(0) + ")? {10,}([^ ].*)\n", "", RegexOptions.Multiline)
+        receipt = Regex.Replace(receipt, "^(?:" + starAlignLeft + ")? {10,}([^ ].*)\n", "", RegexOptions.Multiline)
 
         ' Strip off trailing or leading white space
-        receipt = Regex.Replace(receipt, "^(" + ESC + GS + "a" + Chr(0) + "|" + ESC + GS + "a" + Chr(1) + "|" + ESC + GS + "a" + Chr(2) + ")? *(.*?) *$", "$1$2", RegexOptions.Multiline)
+        receipt = Regex.Replace(receipt, "^(" + starAlignLeft + "|" + starAlignCenter + "|" + starAlignRight + ")? *(.*?) *$", "$1$2", RegexOptions.Multiline)
 
         ' Strip off 3 digit barcode from transits
-        receipt = Regex.Replace(receipt, "^(" + ESC + GS + "a" + Chr(0) + ")? *\d{3}" & vbCrLf & "CALL NO", "CALL NO", RegexOptions.Multiline).Trim
+        receipt = Regex.Replace(receipt, "^(" + starAlignLeft + ")? *\d{3}" & vbCrLf & "CALL NO", "CALL NO", RegexOptions.Multiline).Trim
 
-        receipt = Regex.Replace(receipt, "^(" + ESC + GS + "a" + Chr(0) + ")?$", "$0 ", RegexOptions.Multiline)
+        receipt = Regex.Replace(receipt, "^(" + starAlignLeft + ")?$", "$0 ", RegexOptions.Multiline)
 
     End Sub
 
