@@ -30,7 +30,6 @@ Public Class frmAgencies
             Me.Text = "Symphony Receipt Printer - Agency Settings - " & agencyFile
             Return True
         Catch ex As Exception
-            Dim message As String = ex.Message
             Return False
         End Try
     End Function

@@ -16,14 +16,14 @@ namespace SymphonyReceiptPrinterDebug
             // argument tail starts after the path length plus both quotes.
             if (Operators.CompareString(Conversions.ToString(Environment.CommandLine[0]), "\"", false) == 0)
             {
-                processStartInfo = new ProcessStartInfo(SymphonyReceiptPrinterDebug.My.MyProject.Application.Info.DirectoryPath + "\\SymphonyReceiptPrinter.exe", Environment.CommandLine.Substring(checked(Environment.GetCommandLineArgs()[0].Length + 2)).Trim());
+                processStartInfo = new ProcessStartInfo(My.MyProject.Application.Info.DirectoryPath + "\\SymphonyReceiptPrinter.exe", Environment.CommandLine.Substring(Environment.GetCommandLineArgs()[0].Length + 2).Trim());
             }
             else
             {
                 // Unquoted path: the arguments start right after the path. An empty tail gives an
                 // empty argument string.
                 processStartInfo =
-                    new ProcessStartInfo(SymphonyReceiptPrinterDebug.My.MyProject.Application.Info.DirectoryPath + "\\SymphonyReceiptPrinter.exe",
+                    new ProcessStartInfo(My.MyProject.Application.Info.DirectoryPath + "\\SymphonyReceiptPrinter.exe",
                         Environment.CommandLine.Substring(Environment.GetCommandLineArgs()[0].Length).Trim());
             }
             // Redirecting output requires UseShellExecute false; otherwise Start throws.
@@ -41,10 +41,9 @@ namespace SymphonyReceiptPrinterDebug
                     Console.WriteLine(process.StandardOutput.ReadLine());
                 }
             }
-            catch (Exception exception)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(exception);
-                Exception ex = exception;
+                ProjectData.SetProjectError(ex);
                 Console.WriteLine(ex.Message);
                 ProjectData.ClearProjectError();
             }
